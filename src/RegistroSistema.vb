@@ -24,8 +24,9 @@ Module RegistroSistema
         ' (ovvero il Nome del Programma di cui occorre ritrovare la Cartella in cui è installato)
         Programma = C.Substring(I + 1)
 
-        If Programma = "Prezzari" Then
+        If Programma.EndsWith("Prezzari") Then
             ' Se richiede i Prezzari occorre modificare il Programma in CompWord
+            S = Programma
             Programma = "CompWord"
             M = True
         End If
@@ -36,7 +37,7 @@ Module RegistroSistema
         ' the checks below rely on it.
         RegistroSistema.LeggeRegistro(Chiave)
 
-        ' EndsWith, unlike the exact match above, also accepts any name ending in "Prezzari".
+        ' EndsWith, like the check above, also accepts any name ending in "Prezzari".
         If C.EndsWith("Prezzari") Then
             ' Prepara la nuova C della Linea di Comando
             C = C.Substring(0, C.LastIndexOf("\") + 1) + "Prezzari"
@@ -94,6 +95,7 @@ Module RegistroSistema
         ' The full name includes the hive, e.g.
         ' "HKEY_LOCAL_MACHINE\SOFTWARE\WelleNex\CompWord".
         D = Regkey.ToString
+        Regkey.Close()
 
     End Sub
 

@@ -58,7 +58,7 @@ Public Class RegistroSistemaTests
 
     <Fact>
     Public Sub PrezzariWithTheAccountingProgramAreCopied()
-        Assert.Equal("Il Prezzario  é stato regolarmente copiato nella cartella C:\Programmi\Prezzari", Run("C:\Programmi\Prezzari", "CompWord"))
-        Assert.Equal("Il Prezzario  é stato regolarmente copiato nella cartella C:\Dati\Prezzari", Run("C:\Dati\MieiPrezzari", "MieiPrezzari"))
+        Assert.Equal("Il Prezzario Prezzari é stato regolarmente copiato nella cartella C:\Programmi\Prezzari", Run("C:\Programmi\Prezzari", "CompWord"))
+        Assert.Equal("Il Prezzario MieiPrezzari é stato regolarmente copiato nella cartella C:\Dati\Prezzari", Run("C:\Dati\MieiPrezzari", "CompWord"))
     End Sub
 End Class
