@@ -35,7 +35,7 @@ Module RegistroSistema
         Chiave = "SOFTWARE\WelleNex\" + Programma
         ' Chiave is passed ByRef and comes back as "" when the program is not installed, so
         ' the checks below rely on it.
-        RegistroSistema.LeggeRegistro(Chiave)
+        LeggeRegistro(Chiave)
 
         ' EndsWith, like the check above, also accepts any name ending in "Prezzari".
         If C.EndsWith("Prezzari") Then
